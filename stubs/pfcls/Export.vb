@@ -155,12 +155,11 @@ Friend Class RasterImageExportInstructions
     End Sub
 
     Friend Sub Write(file As String)
-        Dim pixelsWide As Integer = CInt(width * DotsPerInch), pixelsHigh As Integer = CInt(height * DotsPerInch)
         If format Is Nothing Then
             IO.File.WriteAllText(file, "%!PS-Adobe-3.0 EPSF-3.0" & vbLf & "%%BoundingBox: 0 0 " & CInt(width * 72) & " " & CInt(height * 72) & vbLf & "%%EOF" & vbLf)
             Return
         End If
-        Using image As New Bitmap(pixelsWide, pixelsHigh, PixelFormat.Format24bppRgb), canvas As Graphics = Graphics.FromImage(image)
+        Using image As New Bitmap(CInt(width * DotsPerInch), CInt(height * DotsPerInch), PixelFormat.Format24bppRgb), canvas As Graphics = Graphics.FromImage(image)
             canvas.Clear(Color.White)
             image.SetResolution(DotsPerInch, DotsPerInch)
             image.Save(file, format)

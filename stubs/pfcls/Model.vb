@@ -127,7 +127,7 @@ Friend Class Model
     ''' <summary>Writes the parameter values back into the file the model was read from.</summary>
     Public Sub Save() Implements IpfcModel.Save
         For Each param As Parameter In params
-            param.Element.InnerText = DirectCast(param.Value, ParamValue).ToText()
+            param.Element.InnerText = param.Text
         Next
         document.Save(file)
     End Sub
@@ -142,7 +142,7 @@ Friend Class Model
             writer.WriteLine("assembly configuration " & export.Configuration)
             writer.WriteLine("wireframe " & flags.AsWireframe & ", solids " & flags.AsSolids & ", surfaces " & flags.AsSurfaces & ", quilts " & flags.AsQuilts)
             For Each param As Parameter In params
-                writer.WriteLine(param.Name & " = " & DirectCast(param.Value, ParamValue).ToText())
+                writer.WriteLine(param.Name & " = " & param.Text)
             Next
         End Using
     End Sub
@@ -268,6 +268,13 @@ Friend Class Parameter
             If Element.GetAttribute("locked") = "true" Then Throw New Exception("pfcExceptions::XToolkitCantAccess")
             current = newValue
         End Set
+    End Property
+
+    ''' <summary>The value as the model file writes it.</summary>
+    Friend ReadOnly Property Text As String
+        Get
+            Return DirectCast(current, ParamValue).ToText()
+        End Get
     End Property
 
     Public Function GetScaledValue() As IpfcParamValue Implements IpfcParameter.GetScaledValue
