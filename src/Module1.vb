@@ -950,7 +950,7 @@ Module Module1
             ' saved in the first pass before any geometry or image is exported in the second.
             For Each currentAction As String In keyList
 
-                Dim reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(paramsfile)
+                Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(paramsfile)
 
                 While (reader.Read())
 
@@ -1000,12 +1000,15 @@ Module Module1
                                                 ' Val reads digits with "." as the decimal point,
                                                 ' stops at the first character it can't use, and
                                                 ' returns 0 when no number leads the text. For
-                                                ' example, "12.5mm" gives 12.5. The value is then
+                                                ' example, "12.5mm" gives 12.5. Text that is no
+                                                ' number, such as a String or Boolean value, is
+                                                ' kept as written by the Catch. The value is then
                                                 ' re-formatted in the current culture, so it
                                                 ' compares equal to getValueFromParam's
                                                 ' DoubleValue.ToString: "10.0" becomes "10", and
                                                 ' 12.5 becomes "12,5" under a comma-decimal culture.
                                                 Dim d As Double = Val(tmpValue)
+                                                If d = 0 And Not IsNumeric(tmpValue) Then Throw New InvalidCastException(tmpValue)
                                                 Dim s As String = d.ToString(Globalization.CultureInfo.CurrentCulture)
                                                 ' Dictionary.Add throws on a repeated name, and the
                                                 ' Catch repeats the Add, so duplicate Parameter
@@ -1041,7 +1044,7 @@ Module Module1
                     End If
 
                 End While
-                reader.Close()
+                End Using
 
             Next ' For Each currentAction
 
@@ -1285,9 +1288,10 @@ Module Module1
                                 ' successful save.
                                 retryCount = maxRetries
                             Catch ex As Exception
-                                ' Only XToolkitRegenerateAgain is retried. Any other error prints
-                                ' the attempted values and rethrows.
-                                If ex.Message = "pfcExceptions::XToolkitRegenerateAgain" And retryCount < maxRetries Then
+                                ' Only XToolkitRegenerateAgain is retried, up to maxRetries attempts
+                                ' in all. Any other error, or the last attempt's, prints the
+                                ' attempted values and rethrows.
+                                If ex.Message = "pfcExceptions::XToolkitRegenerateAgain" And retryCount < maxRetries - 1 Then
                                     retryCount = retryCount + 1
                                     Console.WriteLine(vbCrLf & "Info: " & partfile & " solid.Regenerate() error occurred, retry " & retryCount & " ...")
                                 Else

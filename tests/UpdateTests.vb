@@ -15,12 +15,15 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub UpdateSavesTheNewValuesAndExportsGeometryAndImage()
-        WriteParams("cadformat=""step""", "bracket.prt", "<Parameter name=""LENGTH"">120.25</Parameter><Parameter name=""HOLES"">6</Parameter>")
+        WriteParams("cadformat=""step""", "bracket.prt", "<Parameter name=""LENGTH"">120.25</Parameter><Parameter name=""HOLES"">6</Parameter>" &
+                    "<Parameter name=""FINISH"">glossy</Parameter><Parameter name=""HOLLOW"">true</Parameter>")
 
         Assert.Equal(0, work.Run("update", "params.xml", "creocmd", Workspace.Creo).Code)
 
         Assert.Contains(">120.25</Parameter>", work.Read("bracket.prt"))
         Assert.Contains(">6</Parameter>", work.Read("bracket.prt"))
+        Assert.Contains(">glossy</Parameter>", work.Read("bracket.prt"))
+        Assert.Contains(">true</Parameter>", work.Read("bracket.prt"))
         Assert.Contains("LENGTH = 120.25", work.Read("bracket.stp"))
         Assert.Contains("HOLES = 6", work.Read("bracket.stp"))
         Assert.True(File.Exists(Path.Combine(work.Folder, "bracket.jpg")))
@@ -55,6 +58,7 @@ Public Class UpdateTests
     <Theory>
     <InlineData("<Parameter name=""LENGTH"">130</Parameter><Parameter name=""WIDTH"">5</Parameter>")>
     <InlineData("<Parameter name=""LENGTH"">130</Parameter><Parameter name=""THICKNESS"">3</Parameter>")>
+    <InlineData("<Parameter name=""LENGTH"">20</Parameter>")>
     Public Sub AParameterThatCannotBeSetFailsAndLeavesTheModelUnchanged(parameters As String)
         WriteParams("cadformat=""step""", "bracket.prt", parameters)
         Dim id As String = work.StartSession()

@@ -13,7 +13,7 @@ Public Class Workspace
 
     Public Const Bracket As String =
         "<Model>
-  <Parameter name=""LENGTH"" type=""Real"" units=""mm"">100.5</Parameter>
+  <Parameter name=""LENGTH"" type=""Real"" units=""mm"" min=""50"">100.5</Parameter>
   <Parameter name=""HOLES"" type=""Integer"">4</Parameter>
   <Parameter name=""FINISH"" type=""String"">painted</Parameter>
   <Parameter name=""HOLLOW"" type=""Boolean"">false</Parameter>

@@ -2,7 +2,7 @@
 ' geometry. A model is a plain XML file under the model's file name:
 '   <Model>
 '     <Parameter name="LENGTH" type="Real" units="mm">100</Parameter>   (type Boolean, Real, Integer or String;
-'                                                optional locked="true", driver="relation")
+'                                                optional locked="true", driver="relation", min="10")
 '     <MassProperty name="GravityCenter">50 10 1</MassProperty>       (names of IpfcMassProperty; one left out reads as zeros)
 '   </Model>
 Imports System.IO
@@ -179,7 +179,13 @@ Friend Class Model
         Return result
     End Function
 
+    ''' <summary>Computes nothing; fails, as a feature that can't be rebuilt does, while a number is below its parameter's min.</summary>
     Public Sub Regenerate(instructions As Object) Implements IpfcSolid.Regenerate
+        For Each param As Parameter In params
+            If param.Element.HasAttribute("min") AndAlso XmlConvert.ToDouble(param.Text) < XmlConvert.ToDouble(param.Element.GetAttribute("min")) Then
+                Throw New Exception("pfcExceptions::XToolkitRegenerateAgain")
+            End If
+        Next
     End Sub
 
     Public Function ListParams() As IpfcParameters Implements IpfcParameterOwner.ListParams
