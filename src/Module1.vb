@@ -315,10 +315,10 @@ Module Module1
                 End If
 
                 'Get the connectId
-                Dim tmpPos As Integer = getArgPosition("connectid", args)
+                Dim connectIdPos As Integer = getArgPosition("connectid", args)
                 ' An empty id here makes updateModel start its own session and end it afterwards.
                 If argExists("connectid", args) Then
-                    pos = tmpPos + 1
+                    pos = connectIdPos + 1
                     connection_id = getArgValueAtPosition(pos, args)
                 End If
 
@@ -461,7 +461,7 @@ Module Module1
     Public Function start(ByRef conIdExt As String) As Integer
 
         Dim conId As IpfcConnectionId
-        Dim pro_asyc_con As New CCpfcAsyncConnection
+        Dim pro_async_con As New CCpfcAsyncConnection
 
         conIdExt = ""
 
@@ -498,7 +498,7 @@ Module Module1
 
             Console.WriteLine("Info: Attempting to connect to Creo Parametric with command:" & creoCmd & " " & optValue & ", " & envVarValue)
             ' This sets the module-level connection used by every other routine.
-            asyncConnection = pro_asyc_con.Start(creoCmd & " " & optValue, envVarValue)
+            asyncConnection = pro_async_con.Start(creoCmd & " " & optValue, envVarValue)
 
             If asyncConnection Is Nothing OrElse Not asyncConnection.IsRunning Then
                 Console.WriteLine("Error: Unable to connect to a Creo Parametric Session")
@@ -540,7 +540,7 @@ Module Module1
     Public Function connect(ByVal conIdExt As String) As Integer
 
         ' Connects to a running Creo Parametric Session
-        Dim pro_asyc_con As New CCpfcAsyncConnection
+        Dim pro_async_con As New CCpfcAsyncConnection
         Dim pro_con_id As New CCpfcConnectionId
 
         Try
@@ -551,7 +551,7 @@ Module Module1
             'Timeout after 10 seconds
             Dim timeout As Object = 10
             ' The timeout is passed as an Object and the unused second argument as DBNull.Value.
-            asyncConnection = pro_asyc_con.ConnectById(conId, DBNull.Value, timeout)
+            asyncConnection = pro_async_con.ConnectById(conId, DBNull.Value, timeout)
 
             If asyncConnection Is Nothing OrElse Not asyncConnection.IsRunning Then
                 Console.WriteLine("Error: Unable to connect to Creo Session: " & conIdExt)
@@ -637,7 +637,6 @@ Module Module1
         Dim currentOwner As IpfcParameterOwner
         Dim status As Integer = 0
 
-        Dim pro_asyc_con As New CCpfcAsyncConnection
         Dim pro_cad_part_name As String
         Dim pro_cad_part_ext As String
         Dim part_folder As String
@@ -703,74 +702,74 @@ Module Module1
                     Dim currentMassProp As IpfcMassProperty = currentSolid.GetMassProperty(Nothing)
 
                     currentCG = currentMassProp.GravityCenter
-                    Dim currentMethod, currentValue As String
+                    Dim currentName, currentValue As String
 
-                    currentMethod = "VOLUME"
+                    currentName = "VOLUME"
                     ' ToString uses the current culture, so the decimal separator in the XML
                     ' follows the machine's locale.
                     currentValue = ((currentMassProp.Volume)).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "SURFACE AREA"
+                    currentName = "SURFACE AREA"
                     currentValue = ((currentMassProp.SurfaceArea)).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "DENSITY"
+                    currentName = "DENSITY"
                     currentValue = ((currentMassProp.Density)).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "MASS"
+                    currentName = "MASS"
                     currentValue = ((currentMassProp.Mass)).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "CENTER OF GRAVITY X"
+                    currentName = "CENTER OF GRAVITY X"
                     currentValue = ((currentCG(0))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "CENTER OF GRAVITY Y"
+                    currentName = "CENTER OF GRAVITY Y"
                     currentValue = ((currentCG(1))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "CENTER OF GRAVITY Z"
+                    currentName = "CENTER OF GRAVITY Z"
                     currentValue = ((currentCG(2))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR Ixx"
+                    currentName = "INERTIA TENSOR Ixx"
                     ' Only the diagonal terms of each inertia tensor are written.
                     currentValue = ((currentMassProp.CoordSysInertiaTensor(0, 0))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR Iyy"
+                    currentName = "INERTIA TENSOR Iyy"
                     currentValue = ((currentMassProp.CoordSysInertiaTensor(1, 1))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR Izz"
+                    currentName = "INERTIA TENSOR Izz"
                     currentValue = ((currentMassProp.CoordSysInertiaTensor(2, 2))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR at CG Ixx"
+                    currentName = "INERTIA TENSOR at CG Ixx"
                     currentValue = ((currentMassProp.CenterGravityInertiaTensor(0, 0))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR at CG Iyy"
+                    currentName = "INERTIA TENSOR at CG Iyy"
                     currentValue = ((currentMassProp.CenterGravityInertiaTensor(1, 1))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "INERTIA TENSOR at CG Izz"
+                    currentName = "INERTIA TENSOR at CG Izz"
                     currentValue = ((currentMassProp.CenterGravityInertiaTensor(2, 2))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "PRINC. MOM. OF INERTIA I1"
+                    currentName = "PRINC. MOM. OF INERTIA I1"
                     currentValue = ((currentMassProp.PrincipalMoments(0))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "PRINC. MOM. OF INERTIA I2"
+                    currentName = "PRINC. MOM. OF INERTIA I2"
                     currentValue = ((currentMassProp.PrincipalMoments(1))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
-                    currentMethod = "PRINC. MOM. OF INERTIA I3"
+                    currentName = "PRINC. MOM. OF INERTIA I3"
                     currentValue = ((currentMassProp.PrincipalMoments(2))).ToString
-                    massPropertyList.Add(New MassProp() With {.name = currentMethod, .value = currentValue})
+                    massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                 End If
             End If
@@ -1116,7 +1115,7 @@ Module Module1
         Dim retrieveModelOptions As IpfcRetrieveModelOptions
         Dim descr As IpfcModelDescriptor
         Dim newValue As String
-        Dim paramValue, paramValue1 As IpfcParamValue
+        Dim paramValue, oldParamValue As IpfcParamValue
         Dim param As IpfcParameter
         Dim oldUnit As IpfcUnit
         Dim currentModel As IpfcModel = Nothing
@@ -1146,7 +1145,7 @@ Module Module1
             Dim part_folder As String = System.IO.Path.GetDirectoryName(partfile)
             descr.Path = part_folder
 
-            Dim prop_file As String = ""
+            Dim savedRegenOption As String = ""
 
             ' Set the regen option so the Creo Parametric instance doesn't stop execution showing a dialog
             ' box while attempting to regen after a parameter update when the update fails. We will manually
@@ -1157,7 +1156,7 @@ Module Module1
             If regenOption.GetType IsNot DBNull.Value.GetType Then
                 ' Save the current value so it can be restored after the regeneration
                 ' and set the option to resolve mode
-                prop_file = regenOption
+                savedRegenOption = regenOption
                 baseSession.SetConfigOption("regen_failure_handling",
                         "resolve_mode")
             End If
@@ -1200,11 +1199,11 @@ Module Module1
                     oldUnit = param.Units
                     newValue = paramsFromXml(param.Name)
                     If (oldUnit Is Nothing) Then
-                        paramValue1 = param.Value
+                        oldParamValue = param.Value
                     Else
-                        paramValue1 = param.GetScaledValue()
+                        oldParamValue = param.GetScaledValue()
                     End If
-                    Dim oldValue As String = getValueFromParam(paramValue1)
+                    Dim oldValue As String = getValueFromParam(oldParamValue)
 
                     If oldValue <> newValue Then ' Strings
                         ' The lock test writes the current value back into the parameter before
@@ -1268,10 +1267,10 @@ Module Module1
                                 ' The saved option is put back before Save, on every attempt that
                                 ' reaches this point.
                                 If regenOption.GetType IsNot DBNull.Value.GetType _
-                                    And Not String.IsNullOrEmpty(prop_file) Then
+                                    And Not String.IsNullOrEmpty(savedRegenOption) Then
                                     ' Reset what was saved
                                     baseSession.SetConfigOption("regen_failure_handling",
-                                        prop_file)
+                                        savedRegenOption)
                                 End If
 
                                 currentModel.Save()
