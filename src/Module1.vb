@@ -130,13 +130,11 @@ Module Module1
 
             ' Show entered arguments
             Dim i As Integer
-            Dim tmpval As String
             If args.GetUpperBound(0) > 0 Then
                 For i = 1 To args.GetUpperBound(0)
                     ' Arguments are lowercased only for display. The args array keeps its original
                     ' case.
-                    tmpval = args(i).ToLower
-                    Console.WriteLine(i.ToString & ": " & tmpval)
+                    Console.WriteLine(i.ToString & ": " & args(i).ToLower)
                 Next i
             End If
             Console.WriteLine("Info: ---------------------")
@@ -392,10 +390,8 @@ Module Module1
 
         If argv.GetUpperBound(0) > 0 Then
             Dim i As Integer
-            Dim tmpval As String
             For i = 1 To argv.GetUpperBound(0)
-                tmpval = argv(i).ToLower
-                If (tmpval = argName.ToLower) Then
+                If (argv(i).ToLower = argName.ToLower) Then
                     Return i
                 End If
             Next i
@@ -698,7 +694,7 @@ Module Module1
             If action = "parseout" Or action = "parsepost" Then
                 'Get mass properties information
                 If Not currentSolid Is Nothing Then
-                    Dim currentCG As New CpfcPoint3D
+                    Dim currentCG As CpfcPoint3D
                     Dim currentMassProp As IpfcMassProperty = currentSolid.GetMassProperty(Nothing)
 
                     currentCG = currentMassProp.GravityCenter
@@ -707,68 +703,68 @@ Module Module1
                     currentName = "VOLUME"
                     ' ToString uses the current culture, so the decimal separator in the XML
                     ' follows the machine's locale.
-                    currentValue = ((currentMassProp.Volume)).ToString
+                    currentValue = currentMassProp.Volume.ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "SURFACE AREA"
-                    currentValue = ((currentMassProp.SurfaceArea)).ToString
+                    currentValue = currentMassProp.SurfaceArea.ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "DENSITY"
-                    currentValue = ((currentMassProp.Density)).ToString
+                    currentValue = currentMassProp.Density.ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "MASS"
-                    currentValue = ((currentMassProp.Mass)).ToString
+                    currentValue = currentMassProp.Mass.ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "CENTER OF GRAVITY X"
-                    currentValue = ((currentCG(0))).ToString
+                    currentValue = currentCG(0).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "CENTER OF GRAVITY Y"
-                    currentValue = ((currentCG(1))).ToString
+                    currentValue = currentCG(1).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "CENTER OF GRAVITY Z"
-                    currentValue = ((currentCG(2))).ToString
+                    currentValue = currentCG(2).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR Ixx"
                     ' Only the diagonal terms of each inertia tensor are written.
-                    currentValue = ((currentMassProp.CoordSysInertiaTensor(0, 0))).ToString
+                    currentValue = currentMassProp.CoordSysInertiaTensor(0, 0).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR Iyy"
-                    currentValue = ((currentMassProp.CoordSysInertiaTensor(1, 1))).ToString
+                    currentValue = currentMassProp.CoordSysInertiaTensor(1, 1).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR Izz"
-                    currentValue = ((currentMassProp.CoordSysInertiaTensor(2, 2))).ToString
+                    currentValue = currentMassProp.CoordSysInertiaTensor(2, 2).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR at CG Ixx"
-                    currentValue = ((currentMassProp.CenterGravityInertiaTensor(0, 0))).ToString
+                    currentValue = currentMassProp.CenterGravityInertiaTensor(0, 0).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR at CG Iyy"
-                    currentValue = ((currentMassProp.CenterGravityInertiaTensor(1, 1))).ToString
+                    currentValue = currentMassProp.CenterGravityInertiaTensor(1, 1).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "INERTIA TENSOR at CG Izz"
-                    currentValue = ((currentMassProp.CenterGravityInertiaTensor(2, 2))).ToString
+                    currentValue = currentMassProp.CenterGravityInertiaTensor(2, 2).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "PRINC. MOM. OF INERTIA I1"
-                    currentValue = ((currentMassProp.PrincipalMoments(0))).ToString
+                    currentValue = currentMassProp.PrincipalMoments(0).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "PRINC. MOM. OF INERTIA I2"
-                    currentValue = ((currentMassProp.PrincipalMoments(1))).ToString
+                    currentValue = currentMassProp.PrincipalMoments(1).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                     currentName = "PRINC. MOM. OF INERTIA I3"
-                    currentValue = ((currentMassProp.PrincipalMoments(2))).ToString
+                    currentValue = currentMassProp.PrincipalMoments(2).ToString
                     massPropertyList.Add(New MassProp() With {.name = currentName, .value = currentValue})
 
                 End If
@@ -831,7 +827,7 @@ Module Module1
                     If getValueFromParam(paramValue) <> Nothing And getValueFromParam(paramValue) <> "" Then 'Ignore empty parameters
                         xmlwriter.WriteStartElement("Parameter")
                         xmlwriter.WriteAttributeString("name", param.Name)
-                        xmlwriter.WriteString(getValueFromParam(paramValue).ToString)
+                        xmlwriter.WriteString(getValueFromParam(paramValue))
                         xmlwriter.WriteEndElement()
                     End If
                 End If
@@ -911,9 +907,8 @@ Module Module1
                     Return status
                 End If
             Else
-                Dim partFileName = ""
                 'Start Creo Parametric and get the connection id
-                status = start(partFileName)
+                status = start("")
                 If status <> 0 Then
                     Return status
                 End If
@@ -955,7 +950,7 @@ Module Module1
 
                     ' Name matches both start and end tags. End tags have no attributes, so only
                     ' start tags are processed.
-                    If reader.Name.ToString() = "Portal" Then
+                    If reader.Name = "Portal" Then
                         If reader.HasAttributes Then
                             While (reader.MoveToNextAttribute())
                                 ' Portal attribute names are lowercased. The File and Parameter
@@ -972,7 +967,7 @@ Module Module1
                                 End If
                             End While
                         End If
-                    ElseIf reader.Name.ToString() = "File" Then
+                    ElseIf reader.Name = "File" Then
                         If reader.HasAttributes Then
                             paramFileName = ""
                             While (reader.MoveToNextAttribute())
